@@ -17,8 +17,9 @@ Public Class Tools
     End Function
 
     Public Shared Function GetApplicationPath() As String
-        ' Directory of the caller's CodeBase, not of this library.
-        Return (System.IO.Path.GetDirectoryName(Assembly.GetCallingAssembly().GetName().CodeBase))
+        ' Directory of the caller's CodeBase, not of this library. CodeBase is a URI, so its local
+        ' path is taken.
+        Return (System.IO.Path.GetDirectoryName(New Uri(Assembly.GetCallingAssembly().GetName().CodeBase).LocalPath))
     End Function
 
     Public Shared Function DateToString(ByVal wDate As Date) As String
@@ -29,10 +30,10 @@ Public Class Tools
 
     Public Shared Function StringToDate(ByVal wString As String) As Date
         Dim SysString As String
-        ' Expects at least eight characters in yyyyMMdd order and rebuilds them as day/month/year.
-        ' CDate parses with the current culture, so that culture must accept this order.
+        ' Expects at least eight characters in yyyyMMdd order and rebuilds them as day/month/year,
+        ' which is parsed with that exact layout whatever the current culture.
         SysString = Mid(wString, 7, 2) & "/" & Mid(wString, 5, 2) & "/" & Left(wString, 4)
-        Return (CDate(SysString))
+        Return (Date.ParseExact(SysString, "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture))
     End Function
 
     Public Shared Function GetDeviceID() As String
