@@ -49,5 +49,5 @@ Module MainModule
     Friend Declare Function SetWindowLong Lib "coredll" Alias "SetWindowLongW" (ByVal hwnd As IntPtr, ByVal nIndex As Integer, ByVal dwNewLong As Integer) As Integer
     Friend Declare Sub SystemIdleTimerReset_API Lib "coredll" Alias "SystemIdleTimerReset" ()
     Friend Declare Function SHCreateShortcut Lib "Coredll" (ByVal szShortcut As String, ByVal szTarget As String) As Boolean
-    Friend Declare Function CheckPassword_API Lib "Coredll" (ByVal wPassword As String) As Boolean
+    Friend Declare Function CheckPassword_API Lib "Coredll" Alias "CheckPassword" (ByVal wPassword As String) As Boolean
 End Module

@@ -119,12 +119,11 @@ Public Class Registry
         Select Case lType
             Case REG_SZ
                 ' The buffer is counted in characters while cch is in bytes, so it has about twice
-                ' the room needed plus 10. It is returned untrimmed: a value reported as 6 bytes
-                ' yields a 16-character string.
+                ' the room needed plus 10. The text is returned up to its terminator.
                 Dim sValue As String = New String(" "c, cch + 10)
                 lrc = RegQueryValueExString(lhKey, szValueName, 0, lType, sValue, cch)
                 If lrc = ERROR_NONE Then
-                    vValue = sValue
+                    vValue = Split(sValue, vbNullChar)(0)
                 Else
                     vValue = ""
                 End If

@@ -33,7 +33,7 @@ Public Class SystemPower
         Low = &H2
         Critical = &H4
         Charging = &H8
-        NoSystemBattery = &H7F
+        NoSystemBattery = &H80
         UnknowStatus = &HFF
     End Enum
 
