@@ -115,3 +115,27 @@ int CryptGenRandom(void *provider, int length, void *buffer)
 
 int CryptReleaseContext(void *provider, int flags)
 { return INT("CryptReleaseContext", 1, &provider); }
+
+void *GetCapture(void)
+{ return PTR("GetCapture", 0, NULL); }
+
+void *GetWindow(void *hwnd, int command)
+{ return PTR("GetWindow", 2, &hwnd, &command); }
+
+int GetWindowTextLength(void *hwnd)
+{ return INT("GetWindowTextLength", 1, &hwnd); }
+
+int GetWindowText(void *hwnd, void *buffer, int count)
+{ return INT("GetWindowText", 3, &hwnd, &buffer, &count); }
+
+int IsWindowVisible(void *hwnd)
+{ return INT("IsWindowVisible", 1, &hwnd); }
+
+int GetWindowLongW(void *hwnd, int index)
+{ return INT("GetWindowLongW", 2, &hwnd, &index); }
+
+int SetWindowLongW(void *hwnd, int index, int style)
+{ return INT("SetWindowLongW", 3, &hwnd, &index, &style); }
+
+int SendMessageW(void *hwnd, int message, int wparam, int lparam)
+{ return INT("SendMessageW", 4, &hwnd, &message, &wparam, &lparam); }
