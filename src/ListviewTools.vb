@@ -1,6 +1,6 @@
 Public Class ListviewTools
-    Private Const LVM_GETEXTENDEDLISTVIEWSTYLE As Integer = &H1007
-    Private Const LVM_SETEXTENDEDLISTVIEWSTYLE As Integer = &H1006 '/* optional wParam == mask */
+    Private Const LVM_GETEXTENDEDLISTVIEWSTYLE As Integer = &H1037
+    Private Const LVM_SETEXTENDEDLISTVIEWSTYLE As Integer = &H1036 '/* optional wParam == mask */
     Private Const LVM_SETCOLUMNWIDTH As Integer = &H101E
 
     Private Const LVS_EX_HEADERDRAGDROP As Integer = &H10

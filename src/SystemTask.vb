@@ -101,10 +101,10 @@ Public Class SystemTask
             ti = GetWindowTextLength(_Handle)
             ' A zero length returns an empty string without calling GetWindowText.
             If (ti > 0) Then
-                ' For a 5-character title this requests up to 7 characters and decodes 12 bytes,
-                ' so the terminator's two bytes are part of the result.
+                ' For a 5-character title this requests up to 7 characters and decodes the 10
+                ' bytes of the title, without the terminator.
                 GetWindowText(_Handle, TabName, ti + 2)
-                Return System.Text.Encoding.Unicode.GetString(TabName, 0, ti * 2 + 2)
+                Return System.Text.Encoding.Unicode.GetString(TabName, 0, ti * 2)
             End If
             Return ""
         End Function
