@@ -16,14 +16,13 @@ Partial Public Class Coredll
     ''' <summary>Every key by its full name ("HKEY_LOCAL_MACHINE\Software\App"), with its values.</summary>
     Friend Shared Function LoadRegistry() As Dictionary(Of String, Dictionary(Of String, Object))
         Dim keys As New Dictionary(Of String, Dictionary(Of String, Object))(StringComparer.OrdinalIgnoreCase)
-        For Each hive As String In {"HKEY_CURRENT_USER", "HKEY_LOCAL_MACHINE"}
-            keys(hive) = New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-        Next
+        CreateKey(keys, "HKEY_CURRENT_USER")
+        CreateKey(keys, "HKEY_LOCAL_MACHINE")
         If File.Exists(RegistryPath()) Then
             For Each key As XElement In XElement.Load(RegistryPath()).<key>
-                keys(key.@name) = New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+                Dim values = CreateKey(keys, key.@name)
                 For Each value As XElement In key.<value>
-                    keys(key.@name)(value.@name) = If(value.@type = "4", CObj(CInt(value.Value)), value.Value)
+                    values(value.@name) = If(value.@type = "4", CObj(CInt(value.Value)), value.Value)
                 Next
             Next
         End If
@@ -41,6 +40,16 @@ Partial Public Class Coredll
         document.Save(RegistryPath())
     End Sub
 
+    ''' <summary>Creates the key, and any missing parent keys, and gives its values.</summary>
+    Friend Shared Function CreateKey(ByVal keys As Dictionary(Of String, Dictionary(Of String, Object)), ByVal name As String) As Dictionary(Of String, Object)
+        Dim parts As String() = name.Split("\"c)
+        For i As Integer = 1 To parts.Length
+            Dim path As String = String.Join("\", parts, 0, i)
+            If Not keys.ContainsKey(path) Then keys(path) = New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        Next
+        Return keys(name)
+    End Function
+
     ''' <summary>The full name of a subkey of a hive or an open key; Nothing for an unknown handle.</summary>
     Private Shared Function KeyName(ByVal hkey As Integer, ByVal subkey As IntPtr) As String
         Dim parent As String = TryCast(Lookup(hkey), String)
@@ -54,11 +63,7 @@ Partial Public Class Coredll
         Dim name As String = KeyName(hkey, subkey)
         If name Is Nothing Then Return ERROR_INVALID_HANDLE
         Dim keys = LoadRegistry()
-        Dim parts As String() = name.Split("\"c)
-        For i As Integer = 1 To parts.Length
-            Dim path As String = String.Join("\", parts, 0, i)
-            If Not keys.ContainsKey(path) Then keys(path) = New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-        Next
+        CreateKey(keys, name)
         SaveRegistry(keys)
         Marshal.WriteInt32(result, NewHandle(name))
         Return 0

@@ -54,8 +54,7 @@ Partial Public Class Coredll
 
     Public Shared Function waveOutSetVolume(ByVal volume As Integer) As Integer
         Dim keys = LoadRegistry()
-        If Not keys.ContainsKey(VolumeKey) Then keys(VolumeKey) = New Dictionary(Of String, Object)
-        keys(VolumeKey)("Volume") = volume
+        CreateKey(keys, VolumeKey)("Volume") = volume
         SaveRegistry(keys)
         Return 0
     End Function
@@ -85,9 +84,11 @@ Partial Public Class Coredll
         Dim fields As New MemoryStream
         Using writer As New BinaryWriter(fields)
             writer.Write(New Byte() {CByte(ac), CByte(flag), CByte(percent), 0})
-            writer.Write(New Integer() {-1, -1}.SelectMany(AddressOf BitConverter.GetBytes).ToArray())
+            writer.Write(-1)
+            writer.Write(-1)
             writer.Write(New Byte() {0, 128, 255, 0})
-            writer.Write(New Integer() {-1, -1}.SelectMany(AddressOf BitConverter.GetBytes).ToArray())
+            writer.Write(-1)
+            writer.Write(-1)
         End Using
         Marshal.Copy(fields.ToArray(), 0, status, 24)
         Return 1
@@ -126,14 +127,14 @@ Partial Public Class Coredll
     Public Shared Function CeRunAppAtEvent(ByVal app As IntPtr, ByVal which As Integer) As Integer
         Dim program As String = Text(app)
         Dim keys = LoadRegistry()
-        If Not keys.ContainsKey(EventsKey) Then keys(EventsKey) = New Dictionary(Of String, Object)
+        Dim registrations = CreateKey(keys, EventsKey)
         If which = 0 Then
-            keys(EventsKey).Remove(program)
+            registrations.Remove(program)
             Log("CeRunAppAtEvent: " & program & " removed from all events")
         Else
-            Dim events As New List(Of String)(CStr(If(keys(EventsKey).ContainsKey(program), keys(EventsKey)(program), "")).Split({","c}, StringSplitOptions.RemoveEmptyEntries))
+            Dim events As New List(Of String)(CStr(If(registrations.ContainsKey(program), registrations(program), "")).Split({","c}, StringSplitOptions.RemoveEmptyEntries))
             If Not events.Contains(CStr(which)) Then events.Add(CStr(which))
-            keys(EventsKey)(program) = String.Join(",", events)
+            registrations(program) = String.Join(",", events)
             Log("CeRunAppAtEvent: " & program & " registered for event " & which)
         End If
         SaveRegistry(keys)

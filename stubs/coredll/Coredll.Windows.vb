@@ -26,11 +26,11 @@ Partial Public Class Coredll
 
     ''' <summary>GW_HWNDFIRST (0): the first open form; GW_HWNDNEXT (2): the one after hwnd.</summary>
     Public Shared Function GetWindow(ByVal hwnd As IntPtr, ByVal command As Integer) As IntPtr
-        Dim forms As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
+        Dim windows As List(Of IntPtr) = Application.OpenForms.Cast(Of Form)().Select(Function(form) form.Handle).ToList()
         Dim index As Integer = -1
-        If command = 2 Then index = forms.FindIndex(Function(form) form.Handle = hwnd)
-        If (command <> 0 AndAlso command <> 2) OrElse (command = 2 AndAlso index < 0) OrElse index + 1 >= forms.Count Then Return IntPtr.Zero
-        Return forms(index + 1).Handle
+        If command = 0 Then index = 0
+        If command = 2 AndAlso windows.Contains(hwnd) Then index = windows.IndexOf(hwnd) + 1
+        Return If(index >= 0 AndAlso index < windows.Count, windows(index), IntPtr.Zero)
     End Function
 
     Public Shared Function GetWindowTextLength(ByVal hwnd As IntPtr) As Integer
@@ -68,8 +68,10 @@ Partial Public Class Coredll
         Dim window As Control = Control.FromHandle(hwnd)
         Styles(hwnd) = style
         If TypeOf window Is ListView Then DirectCast(window, ListView).MultiSelect = (style And LVS_SINGLESEL) = 0
-        If TypeOf window Is TextBox AndAlso (previous And ES_NUMBER) = 0 AndAlso (style And ES_NUMBER) <> 0 Then AddHandler window.KeyPress, AddressOf NumberKeyPress
-        If TypeOf window Is TextBox AndAlso (previous And ES_NUMBER) <> 0 AndAlso (style And ES_NUMBER) = 0 Then RemoveHandler window.KeyPress, AddressOf NumberKeyPress
+        If TypeOf window Is TextBox Then
+            RemoveHandler window.KeyPress, AddressOf NumberKeyPress
+            If (style And ES_NUMBER) <> 0 Then AddHandler window.KeyPress, AddressOf NumberKeyPress
+        End If
         Return previous
     End Function
 
