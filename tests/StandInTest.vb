@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Points the coredll stand-in's registry, power-supply folder and log at a new folder for each test.
 ''' </summary>

@@ -1,7 +1,3 @@
-Imports System.Globalization
-Imports System.IO
-Imports System.Threading
-
 Public Class ToolsTests
     <Fact>
     Public Sub DatesRoundTripWhateverTheCulture()

@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 ''' <summary>
 ''' Stand-in for Windows CE's coredll.dll: sound and volume, power status, notifications, the
 ''' device ID and starting programs, done on this machine.
