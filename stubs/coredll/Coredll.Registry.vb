@@ -59,6 +59,13 @@ Partial Public Class Coredll
         Return (parent & "\" & Text(subkey)).TrimEnd("\"c).Replace("\\", "\")
     End Function
 
+    ''' <summary>The values of the key open under hkey; Nothing for an unknown handle or key.</summary>
+    Private Shared Function OpenValues(ByVal keys As Dictionary(Of String, Dictionary(Of String, Object)), ByVal hkey As Integer) As Dictionary(Of String, Object)
+        Dim key As String = TryCast(Lookup(hkey), String)
+        If key Is Nothing OrElse Not keys.ContainsKey(key) Then Return Nothing
+        Return keys(key)
+    End Function
+
     Public Shared Function RegCreateKeyExW(ByVal hkey As Integer, ByVal subkey As IntPtr, ByVal result As IntPtr) As Integer
         Dim name As String = KeyName(hkey, subkey)
         If name Is Nothing Then Return ERROR_INVALID_HANDLE
@@ -85,12 +92,12 @@ Partial Public Class Coredll
 
     ''' <summary>data points at UTF-8 text for REG_SZ (1) and at an Integer for REG_DWORD (4).</summary>
     Public Shared Function RegSetValueExW(ByVal hkey As Integer, ByVal name As IntPtr, ByVal type As Integer, ByVal data As IntPtr) As Integer
-        Dim key As String = TryCast(Lookup(hkey), String)
         Dim keys = LoadRegistry()
-        If key Is Nothing OrElse Not keys.ContainsKey(key) Then Return ERROR_INVALID_HANDLE
+        Dim values = OpenValues(keys, hkey)
+        If values Is Nothing Then Return ERROR_INVALID_HANDLE
         Select Case type
-            Case 1 : keys(key)(Text(name)) = Text(data)
-            Case 4 : keys(key)(Text(name)) = Marshal.ReadInt32(data)
+            Case 1 : values(Text(name)) = Text(data)
+            Case 4 : values(Text(name)) = Marshal.ReadInt32(data)
             Case Else : Return ERROR_INVALID_PARAMETER
         End Select
         SaveRegistry(keys)
@@ -102,11 +109,10 @@ Partial Public Class Coredll
     ''' in UTF-16 bytes with the terminator). REG_SZ data is copied as UTF-8 into the caller's buffer.
     ''' </summary>
     Public Shared Function RegQueryValueExW(ByVal hkey As Integer, ByVal name As IntPtr, ByVal type As IntPtr, ByVal data As IntPtr, ByVal size As IntPtr) As Integer
-        Dim key As String = TryCast(Lookup(hkey), String)
-        Dim keys = LoadRegistry()
+        Dim values = OpenValues(LoadRegistry(), hkey)
         Dim value As Object = Nothing
-        If key Is Nothing OrElse Not keys.ContainsKey(key) Then Return ERROR_INVALID_HANDLE
-        If Not keys(key).TryGetValue(Text(name), value) Then Return ERROR_FILE_NOT_FOUND
+        If values Is Nothing Then Return ERROR_INVALID_HANDLE
+        If Not values.TryGetValue(Text(name), value) Then Return ERROR_FILE_NOT_FOUND
         Dim isNumber As Boolean = TypeOf value Is Integer
         Dim needed As Integer = If(isNumber, 4, (Len(value) + 1) * 2)
         If type <> IntPtr.Zero Then Marshal.WriteInt32(type, If(isNumber, 4, 1))
