@@ -26,6 +26,7 @@ Public Class Notify
 
 
     Private Declare Function CeRunAppAtTime Lib "coredll" (ByVal AppName As String, ByRef s As SYSTEMTIME) As Boolean
+    Private Declare Function CeRunAppAtTimeCancel Lib "coredll" Alias "CeRunAppAtTime" (ByVal AppName As String, ByVal s As IntPtr) As Boolean
 
     Private Declare Function CeRunAppAtEvent Lib "coredll" (ByVal AppName As String, ByVal lWhichEvent As Integer) As Boolean
 
@@ -41,10 +42,9 @@ Public Class Notify
         If wApplication = "" Then
             Return False
         End If
-        ' Date.MinValue is the marker for passing a zeroed SYSTEMTIME instead of a converted date.
+        ' Date.MinValue is the marker for passing a null SYSTEMTIME, which cancels the request.
         If wDateTime = Date.MinValue Then
-            Dim st_nul As SYSTEMTIME
-            Return CeRunAppAtTime(wApplication, st_nul)
+            Return CeRunAppAtTimeCancel(wApplication, IntPtr.Zero)
         Else
             Dim st As New SYSTEMTIME
             ' Every date part fits in a Short, since years stop at 9999.

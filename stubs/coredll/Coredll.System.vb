@@ -98,19 +98,20 @@ Partial Public Class Coredll
     End Function
 
     ''' <summary>
-    ''' Starts the program at the local time of the SYSTEMTIME; a zeroed SYSTEMTIME cancels it.
+    ''' Starts the program at the local time of the SYSTEMTIME; a null SYSTEMTIME cancels it. A
+    ''' SYSTEMTIME that is no date (a zeroed one) fails and keeps the program's earlier request.
     ''' </summary>
     Public Shared Function CeRunAppAtTime(ByVal app As IntPtr, ByVal time As IntPtr) As Integer
         Dim program As String = Text(app)
         Dim part = Function(index As Integer) CInt(Marshal.ReadInt16(time, index * 2))
+        Dim at As Date = If(time = IntPtr.Zero, Date.MinValue, New Date(part(0), part(1), part(3), part(4), part(5), part(6)))
         SyncLock Scheduled
             If Scheduled.ContainsKey(program) Then Scheduled(program).Dispose()
             Scheduled.Remove(program)
-            If part(0) = 0 Then
+            If time = IntPtr.Zero Then
                 Log("CeRunAppAtTime: " & program & " cancelled")
                 Return 1
             End If
-            Dim at As New Date(part(0), part(1), part(3), part(4), part(5), part(6))
             Dim wait As Long = Math.Max(0, CLng((at - Date.Now).TotalMilliseconds))
             Scheduled(program) = New Threading.Timer(Sub() Start(program), Nothing, wait, Threading.Timeout.Infinite)
             Log("CeRunAppAtTime: " & program & " scheduled at " & at.ToString("s"))
