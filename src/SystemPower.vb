@@ -37,7 +37,7 @@ Public Class SystemPower
         UnknowStatus = &HFF
     End Enum
 
-    Private Declare Function GetSystemPowerStatusEx Lib "coredll.dll" (ByRef pstatus As SYSTEM_POWER_STATUS_EX) As Boolean
+    Private Declare Function GetSystemPowerStatusEx Lib "coredll.dll" (ByRef pstatus As SYSTEM_POWER_STATUS_EX, ByVal fUpdate As Boolean) As Boolean
 
     ''' <summary>
     ''' Properties return this cached snapshot; until Read succeeds every field is 0, which
@@ -104,7 +104,7 @@ Public Class SystemPower
     ''' Lire les infos de la batterie
     ''' </summary>
     Public Shared Function Read() As Boolean
-        If GetSystemPowerStatusEx(_BatteryInfo) Then
+        If GetSystemPowerStatusEx(_BatteryInfo, True) Then
             ' Ticks stays 0 until the first successful read; a failed read keeps the previous
             ' snapshot and time.
             _TicksInfos = Now.Ticks

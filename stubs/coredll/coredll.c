@@ -72,7 +72,8 @@ int waveOutGetVolume(int device, int *volume)
 int waveOutSetVolume(int device, int volume)
 { return INT("waveOutSetVolume", 1, &volume); }
 
-int GetSystemPowerStatusEx(void *status)
+/* update asks for the latest status rather than a cached one; the stand-in always reads it anew. */
+int GetSystemPowerStatusEx(void *status, int update)
 { return INT("GetSystemPowerStatusEx", 1, &status); }
 
 int CeRunAppAtTime(const char *app, void *time)
