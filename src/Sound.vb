@@ -1,6 +1,11 @@
 Public Class Sound
     Dim _SoundFile As String
     Dim _SoundBytes() As Byte
+    ''' <summary>
+    ''' Native playback goes on reading the buffer of an asynchronous sound after PlaySound returns,
+    ''' so that buffer stays pinned until the next asynchronous sound replaces it.
+    ''' </summary>
+    Private Shared _PlayingBytes As System.Runtime.InteropServices.GCHandle
     Private Declare Function WCE_PlaySound Lib "coredll.dll" Alias "PlaySound" (ByVal szSound As String, ByVal hMod As IntPtr, ByVal flags As PlaySoundFlags) As Integer
     Private Declare Function WCE_PlaySoundBytes Lib "coredll.dll" Alias "PlaySound" (ByVal szSound() As Byte, ByVal hMod As IntPtr, ByVal flags As PlaySoundFlags) As Integer
 
@@ -61,7 +66,10 @@ Public Class Sound
             End If
         Else
             If wAsync Then
+                Dim wPinned As System.Runtime.InteropServices.GCHandle = System.Runtime.InteropServices.GCHandle.Alloc(_SoundBytes, System.Runtime.InteropServices.GCHandleType.Pinned)
                 WCE_PlaySoundBytes(_SoundBytes, IntPtr.Zero, PlaySoundFlags.SND_MEMORY Or PlaySoundFlags.SND_ASYNC)
+                If _PlayingBytes.IsAllocated Then _PlayingBytes.Free()
+                _PlayingBytes = wPinned
             Else
                 WCE_PlaySoundBytes(_SoundBytes, IntPtr.Zero, PlaySoundFlags.SND_MEMORY)
             End If
@@ -124,8 +132,10 @@ Public Class Sound
     Public Shared Sub Beep()
         ' The resource name must match the embedded file exactly; if it is absent the stream is
         ' Nothing and the constructor fails. Each call rereads the resource and plays
-        ' asynchronously.
-        Dim snd As New Sound(System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("NorriNor.General.beep.wav"))
-        snd.Play()
+        ' asynchronously; the stream is closed once the constructor has read it.
+        Using wStream As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("NorriNor.General.beep.wav")
+            Dim snd As New Sound(wStream)
+            snd.Play()
+        End Using
     End Sub
 End Class
