@@ -77,12 +77,9 @@ Public Class Notify
     ''' Liste des evenements
     ''' </summary>
     Enum NotifyEventsEnum
-        ''' <summary>
-        ''' Values mirror the private NOTIFICATION_EVENT_* constants; WakeUp is &amp;HB, that is 11.
-        ''' </summary>
-        None = &H0
-        TimeChange = &H1
-        SyncEnd = &H2
-        WakeUp = &HB
+        None = NOTIFICATION_EVENT_NONE
+        TimeChange = NOTIFICATION_EVENT_TIME_CHANGE
+        SyncEnd = NOTIFICATION_EVENT_SYNC_END
+        WakeUp = NOTIFICATION_EVENT_WAKEUP
     End Enum
 End Class

@@ -49,7 +49,7 @@ Public Class Registry
         ' lRetVal is still 0 here and goes by value, so a null disposition pointer is passed and
         ' whether the key already existed is not reported. The status code is not passed back to
         ' the caller.
-        lRetVal = RegCreateKeyEx(lSection, sNewKeyName, 0, 0, 0, 0, 0, hNewKey, lRetVal)
+        lRetVal = RegCreateKeyEx(lSection, sNewKeyName, 0, 0, REG_OPTION_NON_VOLATILE, 0, 0, hNewKey, lRetVal)
         RegCloseKey(hNewKey)
     End Sub
 

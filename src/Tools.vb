@@ -155,7 +155,7 @@ Public Class Tools
         Dim handle As IntPtr = IntPtr.Zero
         Try
             ' Using 16 bytes to cover 128 bits in GUID
-            Dim buf As [Byte]() = New [Byte](16 - 1) {}
+            Dim buf As [Byte]() = New [Byte](ConstValues.ByteArraySize - 1) {}
             ' Aquires a new context for the cryptography. 
             ' Because using CRYPT_VERIFYCONTEXT flag, the key container is not accessed
             If Not WinApi.CryptAcquireContext(handle, Nothing, Nothing, WinApi.PROV_RSA_FULL, _
@@ -189,11 +189,11 @@ Public Class Tools
         Dim RegSection As String
         Dim RegString As String
 
-        ' Settings live under \Software\AppName\Section in &H80000002, the local machine hive.
-        ' SaveSetting builds the same path.
+        ' Settings live under \Software\AppName\Section in the local machine hive. SaveSetting
+        ' builds the same path.
         RegSection = String.Format("\Software\{0}\{1}", AppName, Section)
 
-        RegString = Registry.ReadValue(&H80000002, RegSection, Key)
+        RegString = Registry.ReadValue(Registry.HKEY_LOCAL_MACHINE, RegSection, Key)
         ' A stored empty string is treated like a missing value and replaced by DefaultValue.
         If RegString = "" Then Return DefaultValue
         Return (RegString)
@@ -207,8 +207,8 @@ Public Class Tools
         RegSection = String.Format("\Software\{0}\{1}", AppName, Section)
 
         ' The key path is created first so the value write has a key to go into.
-        Registry.CreateNewKey(&H80000002, RegSection)
-        Registry.WriteValue(&H80000002, RegSection, Key, Setting)
+        Registry.CreateNewKey(Registry.HKEY_LOCAL_MACHINE, RegSection)
+        Registry.WriteValue(Registry.HKEY_LOCAL_MACHINE, RegSection, Key, Setting)
 
     End Sub
 
@@ -289,9 +289,9 @@ Public Class Tools
             Dim ExtendedStyle As Integer
             Dim Winstyle As Integer
             Dim CapWin As IntPtr = GetHandle(wForm)
-            Winstyle = &HB0000
+            Winstyle = WS_SYSMENU Or WS_MINIMIZEBOX Or WS_MAXIMIZEBOX
 
-            ExtendedStyle = &H80C00000
+            ExtendedStyle = WS_POPUP Or WS_CAPTION
             ' The two masks share no bits, so NewStyle is &H80C00000. It replaces the whole style
             ' rather than adding to it.
             Dim NewStyle As Integer = ExtendedStyle And Not (Winstyle)
