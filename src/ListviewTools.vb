@@ -12,35 +12,35 @@ Public Class ListviewTools
         ' Capturing the list view makes GetCapture return its native handle; capture is released
         ' right after.
         wLV.Capture = True
-        Dim FocusedLV As IntPtr = GetCapture()
+        Dim CapturedLV As IntPtr = GetCapture()
         wLV.Capture = False
 
         For i As Integer = 0 To wLV.Columns.Count - 1
             ' A width of -2 sizes each column to fit both its widest item and its header text.
-            Dim HND As Integer = SendMessage(FocusedLV, LVM_SETCOLUMNWIDTH, i, -2)
+            Dim HND As Integer = SendMessage(CapturedLV, LVM_SETCOLUMNWIDTH, i, -2)
         Next
         Return True
     End Function
 
     Public Shared Function SetGridLines(ByVal wLV As ListView) As Boolean
         wLV.Capture = True
-        Dim FocusedLV As IntPtr = GetCapture()
+        Dim CapturedLV As IntPtr = GetCapture()
         wLV.Capture = False
-        Dim dwFlagStyle As Integer = SendMessage(FocusedLV, LVM_GETEXTENDEDLISTVIEWSTYLE, 0, 0)
+        Dim dwFlagStyle As Integer = SendMessage(CapturedLV, LVM_GETEXTENDEDLISTVIEWSTYLE, 0, 0)
         ' A mask of 0 replaces the whole extended style, so the current flags are read first and
         ' only the grid-line bit is added.
         dwFlagStyle = dwFlagStyle Or LVS_EX_GRIDLINES
-        Dim iFirstSel As Integer = SendMessage(FocusedLV, LVM_SETEXTENDEDLISTVIEWSTYLE, 0, dwFlagStyle)
+        Dim iFirstSel As Integer = SendMessage(CapturedLV, LVM_SETEXTENDEDLISTVIEWSTYLE, 0, dwFlagStyle)
         Return True
     End Function
 
     Public Shared Function SetMultiSelect(ByVal wLV As ListView) As Boolean
         wLV.Capture = True
-        Dim FocusedLV As IntPtr = GetCapture()
+        Dim CapturedLV As IntPtr = GetCapture()
         wLV.Capture = False
-        Dim iOldFlag As Integer = GetWindowLong(FocusedLV, GWL_STYLE)
+        Dim iOldFlag As Integer = GetWindowLong(CapturedLV, GWL_STYLE)
         iOldFlag = iOldFlag And (Not LVS_SINGLESEL)
-        SetWindowLong(FocusedLV, GWL_STYLE, iOldFlag)
+        SetWindowLong(CapturedLV, GWL_STYLE, iOldFlag)
         Return True
     End Function
 

@@ -80,30 +80,30 @@ Public Class Sound
     ''' retourne le niveau du volume de lecture
     ''' </summary>
     Public Shared Function GetVolume() As SoundVolumeEnum
-        Dim _Var As SoundVolumeEnum = SoundVolumeEnum.Silence
+        Dim _Level As SoundVolumeEnum = SoundVolumeEnum.Silence
         Dim wVolume As Integer
         waveOutGetVolume(0, wVolume)
         ' Only the exact six levels written by SetVolume are recognized; any other setting reports
         ' Silence.
         Select Case wVolume
             Case &H0
-                _Var = SoundVolumeEnum.Silence
+                _Level = SoundVolumeEnum.Silence
             ' The low word is the left channel and the high word the right; both get &H3333,
             ' giving &H33333333, 20% of &HFFFF. Each further level adds another 20%.
             Case &H3333 + &H3333 * &H10000
-                _Var = SoundVolumeEnum.Bas
+                _Level = SoundVolumeEnum.Bas
             Case &H6666 + &H6666 * &H10000
-                _Var = SoundVolumeEnum.MoyenBas
+                _Level = SoundVolumeEnum.MoyenBas
             ' VB reads these literals as negative Integers, which keep the same bits as the
             ' unsigned native volume.
             Case &H99999999
-                _Var = SoundVolumeEnum.Moyen
+                _Level = SoundVolumeEnum.Moyen
             Case &HCCCCCCCC
-                _Var = SoundVolumeEnum.MoyenHaut
+                _Level = SoundVolumeEnum.MoyenHaut
             Case &HFFFFFFFF
-                _Var = SoundVolumeEnum.Haut
+                _Level = SoundVolumeEnum.Haut
         End Select
-        Return _Var
+        Return _Level
     End Function
 
     ''' <summary>

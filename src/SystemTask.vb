@@ -40,7 +40,7 @@ Public Class SystemTask
             Throw New ArgumentException
         End If
         Dim CapW As IntPtr
-        Dim sitWin As IntPtr
+        Dim SiblingWin As IntPtr
         Dim WinInter As Window
         Dim AllWin As Collection
 
@@ -58,11 +58,11 @@ Public Class SystemTask
         End If
         ' Starts from the first window at the same level as the form and walks GW_HWNDNEXT until a
         ' zero handle. Hidden windows are included, so callers filter with Visible.
-        sitWin = GetWindow(CapW, GW_HWNDFIRST)
-        Do Until sitWin.Equals(IntPtr.Zero)
-            WinInter = New Window(sitWin)
+        SiblingWin = GetWindow(CapW, GW_HWNDFIRST)
+        Do Until SiblingWin.Equals(IntPtr.Zero)
+            WinInter = New Window(SiblingWin)
             AllWin.Add(WinInter)
-            sitWin = GetWindow(sitWin, GW_HWNDNEXT)
+            SiblingWin = GetWindow(SiblingWin, GW_HWNDNEXT)
         Loop
 
         Return AllWin

@@ -233,11 +233,11 @@ Public Class Tools
 
         wTextBox.Capture = False
 
-        Dim ExtendedStyle As Integer
+        Dim WindowStyle As Integer
 
-        ExtendedStyle = GetWindowLong(CapWin, GWL_STYLE)
-        ExtendedStyle = ExtendedStyle Or ES_NUMBER
-        SetWindowLong(CapWin, GWL_STYLE, ExtendedStyle)
+        WindowStyle = GetWindowLong(CapWin, GWL_STYLE)
+        WindowStyle = WindowStyle Or ES_NUMBER
+        SetWindowLong(CapWin, GWL_STYLE, WindowStyle)
         Return (True)
     End Function
 
@@ -286,15 +286,15 @@ Public Class Tools
             wForm.FormBorderStyle = FormBorderStyle.None
             wForm.ControlBox = False
 
-            Dim ExtendedStyle As Integer
+            Dim PopupStyle As Integer
             Dim Winstyle As Integer
             Dim CapWin As IntPtr = GetHandle(wForm)
             Winstyle = WS_SYSMENU Or WS_MINIMIZEBOX Or WS_MAXIMIZEBOX
 
-            ExtendedStyle = WS_POPUP Or WS_CAPTION
+            PopupStyle = WS_POPUP Or WS_CAPTION
             ' The two masks share no bits, so NewStyle is &H80C00000. It replaces the whole style
             ' rather than adding to it.
-            Dim NewStyle As Integer = ExtendedStyle And Not (Winstyle)
+            Dim NewStyle As Integer = PopupStyle And Not (Winstyle)
             SetWindowLong(CapWin, GWL_STYLE, NewStyle)
             wForm.Size = wSize
             wForm.Location = wLocation
