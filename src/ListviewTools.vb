@@ -17,7 +17,7 @@ Public Class ListviewTools
 
         For i As Integer = 0 To wLV.Columns.Count - 1
             ' A width of -2 sizes each column to fit both its widest item and its header text.
-            Dim HND As Integer = SendMessage(CapturedLV, LVM_SETCOLUMNWIDTH, i, -2)
+            SendMessage(CapturedLV, LVM_SETCOLUMNWIDTH, i, -2)
         Next
         Return True
     End Function
@@ -30,7 +30,7 @@ Public Class ListviewTools
         ' A mask of 0 replaces the whole extended style, so the current flags are read first and
         ' only the grid-line bit is added.
         dwFlagStyle = dwFlagStyle Or LVS_EX_GRIDLINES
-        Dim iFirstSel As Integer = SendMessage(CapturedLV, LVM_SETEXTENDEDLISTVIEWSTYLE, 0, dwFlagStyle)
+        SendMessage(CapturedLV, LVM_SETEXTENDEDLISTVIEWSTYLE, 0, dwFlagStyle)
         Return True
     End Function
 

@@ -48,7 +48,7 @@ Public Class Sound
         ' ReDim takes an upper bound, so the array holds Length + 1 bytes and the last one stays
         ' 0. Reading starts at the stream's current position.
         ReDim _SoundBytes(CInt(wSoundStream.Length))
-        wSoundStream.Read(_SoundBytes, 0, Fix(wSoundStream.Length))
+        wSoundStream.Read(_SoundBytes, 0, CInt(wSoundStream.Length))
     End Sub
 
     ''' <summary>
